@@ -78,7 +78,7 @@ Partial Public Class Form1
         If Not String.Equals(CurrentUiLangCode, "en", StringComparison.OrdinalIgnoreCase) Then Return jaText
         If englishTexts Is Nothing Then
             Dim texts As New Dictionary(Of String, String)(StringComparer.Ordinal)
-            Dim file = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Lang.en.txt")
+            Dim file = Path.Combine(Path.GetDirectoryName(GetType(Form1).Assembly.Location), "Lang.en.txt")
             If IO.File.Exists(file) Then
                 For Each line In IO.File.ReadAllLines(file)
                     Dim eq = line.IndexOf("="c)

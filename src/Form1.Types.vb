@@ -115,11 +115,17 @@ Partial Public Class Form1
 
         Friend Sub New(owner As Form1)
             Me.owner = owner
-            CreateHandle(New CreateParams())
+            ' Mono needs a caption; Windows takes the empty one as none.
+            CreateHandle(New CreateParams() With {.Caption = ""})
         End Sub
 
         Friend Sub CloseHost()
-            DestroyHandle()
+            Try
+                DestroyHandle()
+            Catch ex As InvalidCastException
+                ' Mono cannot destroy a window that no control owns; the handle is let go instead.
+                ReleaseHandle()
+            End Try
         End Sub
 
         Protected Overrides Sub WndProc(ByRef m As Message)

@@ -4,6 +4,7 @@ Partial Public Class Form1
 
     ' Set in the constructor when the program starts in the tray; the first show is then skipped.
     Private startHidden As Boolean = False
+    Private restoringFromTray As Boolean = False
 
     Public Sub New()
         LoadSettings()
@@ -37,13 +38,19 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Form1_Resize(sender As Object, e As EventArgs) Handles Me.Resize
-        If Me.WindowState = FormWindowState.Minimized AndAlso Not isClosingApp Then Me.Hide()
+        If Me.WindowState = FormWindowState.Minimized AndAlso Not isClosingApp AndAlso Not restoringFromTray Then Me.Hide()
     End Sub
 
     Private Sub ShowFromTray()
         startHidden = False
-        Me.Show()
-        If Me.WindowState = FormWindowState.Minimized Then Me.WindowState = FormWindowState.Normal
+        ' The window may come back minimized (Mono's does); Resize must not hide it again.
+        restoringFromTray = True
+        Try
+            Me.Show()
+            If Me.WindowState = FormWindowState.Minimized Then Me.WindowState = FormWindowState.Normal
+        Finally
+            restoringFromTray = False
+        End Try
         Me.Activate()
     End Sub
 

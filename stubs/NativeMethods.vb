@@ -64,9 +64,10 @@ Friend Module NativeMethods
             If Not EnsureDisplay() Then Return False
             Dim keysym = ToKeysym(vk)
             Dim keycode As Integer = If(keysym = 0, 0, XKeysymToKeycode(display, New IntPtr(keysym)))
-            If keycode = 0 OrElse grabs.Exists(Function(g) g.Window = hWnd AndAlso g.Id = id) Then Return False
             ' Alt=1, Ctrl=2, Shift=4 as in user32.
             Dim mods = If((fsModifiers And 1) <> 0, Mod1Mask, 0) Or If((fsModifiers And 2) <> 0, ControlMask, 0) Or If((fsModifiers And 4) <> 0, ShiftMask, 0)
+            ' As in user32, an id is registered once per window and a combination once in all.
+            If keycode = 0 OrElse grabs.Exists(Function(g) (g.Window = hWnd AndAlso g.Id = id) OrElse (g.KeyCode = keycode AndAlso g.Modifiers = mods)) Then Return False
 
             ' A combination another client holds fails with BadAccess, reported to the handler.
             grabFailed = False
@@ -90,7 +91,7 @@ Friend Module NativeMethods
             Dim found = grabs.Find(Function(g) g.Window = hWnd AndAlso g.Id = id)
             If found Is Nothing Then Return False
             grabs.Remove(found)
-            If Not grabs.Exists(Function(g) g.KeyCode = found.KeyCode AndAlso g.Modifiers = found.Modifiers) Then Ungrab(found.KeyCode, found.Modifiers)
+            Ungrab(found.KeyCode, found.Modifiers)
             XSync(display, False)
             Return True
         End SyncLock
@@ -149,7 +150,7 @@ Friend Module NativeMethods
     ''' </summary>
     Private Sub PostHotKey(window As IntPtr, id As Integer)
         Dim xplatUI = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI")
-        Dim post = xplatUI.GetMethod("PostMessage", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim post = xplatUI.GetMethods(BindingFlags.NonPublic Or BindingFlags.Static).First(Function(m) m.Name = "PostMessage" AndAlso m.GetParameters().Length = 4)
         Dim msg = [Enum].ToObject(post.GetParameters()(1).ParameterType, WM_HOTKEY)
         post.Invoke(Nothing, {window, msg, New IntPtr(id), IntPtr.Zero})
     End Sub

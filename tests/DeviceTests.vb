@@ -1,6 +1,5 @@
-Imports NAudio.CoreAudioApi
-
 Public Class DeviceTests
+    Inherits WindowTest
 
     <Fact>
     Public Sub ListenFollowsTheCheckboxAndTheOutputList()

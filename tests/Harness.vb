@@ -1,10 +1,26 @@
 Imports Microsoft.Win32
-Imports NAudio.CoreAudioApi
 
 ''' <summary>
 ''' Starts Form1 as the program does, over a fresh copy of the sample endpoints file, and drives
 ''' its dialogs as a user would.
 ''' </summary>
+''' <summary>
+''' After each test its windows are closed as a user closes them, releasing their hotkeys and icons.
+''' </summary>
+Public MustInherit Class WindowTest
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        pendingDialogs.ForEach(Sub(t) t.Dispose())
+        pendingDialogs.Clear()
+        For Each window In Application.OpenForms.Cast(Of Form)().Reverse().Union(startedForms).ToList()
+            window.Close()
+            window.Dispose()
+        Next
+        startedForms.Clear()
+    End Sub
+End Class
+
 Friend Module Harness
     Friend Const Mic As String = "{0.0.1.00000000}.{8a3d0c52-1f6e-4b7a-9c11-2d5e6f708101}"
     Friend Const LineIn As String = "{0.0.1.00000000}.{8a3d0c52-1f6e-4b7a-9c11-2d5e6f708102}"
@@ -17,13 +33,9 @@ Friend Module Harness
     ''' A new Form1, shown, with the given settings file (none by default) and no profiles.
     ''' </summary>
     Friend Function StartForm(Optional settings As String = Nothing, Optional keepFiles As Boolean = False) As Form1
-        ' The previous test's window is closed as a user closes it, releasing its hotkeys.
-        For Each previous In Application.OpenForms.OfType(Of Form1)().ToList()
-            previous.Close()
-        Next
         If Not keepFiles Then
             Dim endpoints = Path.Combine(Path.GetTempPath(), "tml-endpoints.txt")
-            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "endpoints.sample.txt"), endpoints, True)
+            File.Copy(Path.Combine(Path.GetDirectoryName(GetType(Harness).Assembly.Location), "endpoints.sample.txt"), endpoints, True)
             Environment.SetEnvironmentVariable("AUDIO_ENDPOINTS_FILE", endpoints)
             If Directory.Exists(SettingsFolder) Then Directory.Delete(SettingsFolder, True)
             Using key = Registry.CurrentUser.CreateSubKey(RunKey)
@@ -35,6 +47,7 @@ Friend Module Harness
             File.WriteAllText(Path.Combine(SettingsFolder, "settings.ini"), settings)
         End If
         Dim form As New Form1()
+        startedForms.Add(form)
         form.Show()
         Pump(200)
         Return form
@@ -77,8 +90,12 @@ Friend Module Harness
     ''' Acts on the next dialog of type T (or whose type is named typeName) once it shows; used
     ''' before the click that opens it, since the dialog runs a loop of its own.
     ''' </summary>
+    Friend ReadOnly pendingDialogs As New List(Of Timer)()
+    Friend ReadOnly startedForms As New List(Of Form1)()
+
     Friend Sub OnDialog(Of T As Form)(act As Action(Of T), Optional typeName As String = Nothing)
         Dim timer As New Timer With {.Interval = 50}
+        pendingDialogs.Add(timer)
         AddHandler timer.Tick, Sub()
                                    Dim dialog = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible AndAlso Not TypeOf f Is Form1 AndAlso (typeName Is Nothing OrElse f.GetType().Name = typeName))
                                    If dialog Is Nothing Then Return

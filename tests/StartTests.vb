@@ -1,6 +1,7 @@
 Imports Microsoft.Win32
 
 Public Class StartTests
+    Inherits WindowTest
 
     <Fact>
     Public Sub StartListsRecordingAndPlaybackDevices()
@@ -33,6 +34,7 @@ Public Class StartTests
 End Class
 
 Public Class StartOptionTests
+    Inherits WindowTest
 
     ''' <summary>
     ''' Starts the program itself and tells whether its window shows within the time.
