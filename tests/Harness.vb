@@ -117,6 +117,29 @@ Friend Module Harness
         Return text
     End Function
 
+    ''' <summary>
+    ''' Clicks the menu item that opens a shortcut dialog, records keys (xdotool names) for the
+    ''' given rows and assigns each, then presses OK; returns the dialog's message after each.
+    ''' </summary>
+    Friend Function AssignKeys(Of T As Form)(menu As ToolStripItem, ParamArray rowKeys As String()) As List(Of String)
+        Dim messages As New List(Of String)()
+        OnDialog(Of T)(Sub(d)
+                           Dim list = Find(Of ListView)(d)
+                           For i = 0 To rowKeys.Length - 1 Step 2
+                               list.Items(CInt(rowKeys(i))).Selected = True
+                               list.Focus()
+                               Find(Of TextBox)(d).Focus()
+                               Xdotool("key " & rowKeys(i + 1))
+                               Pump(300)
+                               Click(d, "割り当て")
+                               messages.Add(Find(Of TableLayoutPanel)(d).GetControlFromPosition(0, 1).Text)
+                           Next
+                           Click(d, "OK")
+                       End Sub)
+        menu.PerformClick()
+        Return messages
+    End Function
+
     Friend Function Find(Of T As Control)(root As Control, Optional text As String = Nothing) As T
         For Each child As Control In root.Controls
             If TypeOf child Is T AndAlso (text Is Nothing OrElse child.Text = text) Then Return CType(child, T)

@@ -2,33 +2,10 @@ Public Class HotKeyTests
     Inherits WindowTest
     Private Const CtrlAltL As String = "hotkey.listen=3,76"
 
-    ''' <summary>
-    ''' Opens the hotkey settings, records keys (xdotool names) for the given rows, then presses
-    ''' OK; returns the dialog's message line before OK.
-    ''' </summary>
-    Private Shared Function AssignHotKeys(form As Form1, ParamArray rowKeys As String()) As String
-        Dim info = ""
-        OnDialog(Of SettingsForm)(Sub(d)
-                                      For i = 0 To rowKeys.Length - 1 Step 2
-                                          Dim list = Find(Of ListView)(d)
-                                          list.Items(CInt(rowKeys(i))).Selected = True
-                                          list.Focus()
-                                          Find(Of TextBox)(d).Focus()
-                                          Xdotool("key " & rowKeys(i + 1))
-                                          Pump(300)
-                                          Click(d, "割り当て")
-                                      Next
-                                      info = Find(Of TableLayoutPanel)(d).GetControlFromPosition(0, 1).Text
-                                      Click(d, "OK")
-                                  End Sub)
-        form.mnuHotKeySettings.PerformClick()
-        Return info
-    End Function
-
     <Fact>
     Public Sub AssignedHotKeyIsRegisteredSavedAndRegisteredAgainAtStart()
         Dim form = StartForm()
-        AssignHotKeys(form, "0", "ctrl+alt+l")
+        AssignKeys(Of SettingsForm)(form.mnuHotKeySettings, "0", "ctrl+alt+l")
         Assert.Contains(CtrlAltL, SettingsText())
         Xdotool("key ctrl+alt+l")
         Assert.True(Pump(3000, Function() Equals(ListenProp(Mic, 1), True)))
@@ -45,7 +22,7 @@ Public Class HotKeyTests
     Public Sub DuplicateKeysAreRefusedAndTheOldOnesStay()
         Dim form = StartForm(CtrlAltL)
         Dim box = OnMessageBox()
-        AssignHotKeys(form, "0", "ctrl+alt+k", "1", "ctrl+alt+k")
+        AssignKeys(Of SettingsForm)(form.mnuHotKeySettings, "0", "ctrl+alt+k", "1", "ctrl+alt+k")
         Assert.EndsWith("このデバイスで聴く / 既定の録音デバイスをミュート", box.ToString())
         Assert.Equal(CtrlAltL, SettingsText())
         Xdotool("key ctrl+alt+l")
@@ -55,7 +32,7 @@ Public Class HotKeyTests
     <Fact>
     Public Sub KeyWithoutModifierIsRefusedInTheDialog()
         Dim form = StartForm()
-        Assert.Equal("修飾キーが必要です", AssignHotKeys(form, "0", "l"))
+        Assert.Equal({"修飾キーが必要です"}, AssignKeys(Of SettingsForm)(form.mnuHotKeySettings, "0", "l"))
         Assert.Contains("hotkey.listen=0,0", SettingsText())
     End Sub
 
