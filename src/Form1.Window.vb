@@ -18,7 +18,7 @@ Partial Public Class Form1
 
         Try
             enumr = New MMDeviceEnumerator()
-        Catch ex As Exception
+        Catch
             enumr = Nothing
         End Try
         SafeReloadDevices(T("status.devices_unavailable", "デバイスを取得できません"))
