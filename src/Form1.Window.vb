@@ -42,7 +42,6 @@ Partial Public Class Form1
     End Sub
 
     Private Sub ShowFromTray()
-        startHidden = False
         ' The window may come back minimized (Mono's does); Resize must not hide it again.
         restoringFromTray = True
         Try
