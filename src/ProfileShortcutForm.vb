@@ -286,7 +286,9 @@ Friend Class ProfileShortcutForm
     End Sub
 
     Private Sub OnProfileSelectionChanged(sender As Object, e As EventArgs)
-        If refreshingList Then Return
+        ' Clicking empty space clears the selection. That case is ignored, so the remembered
+        ' profile stays current.
+        If refreshingList OrElse lvProfiles.SelectedItems.Count = 0 Then Return
         currentProfile = GetSelectedProfile()
         ' Changing profile discards any recorded key, so it cannot be assigned to a different
         ' profile than it was recorded for.

@@ -52,6 +52,24 @@ Public Class ProfileTests
     End Sub
 
     <Fact>
+    Public Sub ClearingTheListSelectionKeepsTheProfileBeingEdited()
+        Dim form = StartForm()
+        SaveListeningProfile(form, "work")
+        OnDialog(Of ProfileShortcutForm)(Sub(d)
+                                             Dim list = Find(Of ListView)(d)
+                                             list.Items(0).Selected = False
+                                             list.Focus()
+                                             Find(Of TextBox)(d).Focus()
+                                             Xdotool("key ctrl+alt+1")
+                                             Pump(300)
+                                             Click(d, "割り当て")
+                                             Click(d, "OK")
+                                         End Sub)
+        form.mnuProfileShortcuts.PerformClick()
+        Assert.Contains("profile_hotkey.work.txt=3,49", SettingsText())
+    End Sub
+
+    <Fact>
     Public Sub KeysHeldElsewhereAreRefused()
         Dim form = StartForm("hotkey.listen=3,76" & vbLf & "profile_hotkey.b.txt=3,50")
         SaveListeningProfile(form, "a")
