@@ -153,7 +153,6 @@ Partial Public Class Form1
             End If
         Next
         startMinimized = flag("startMinimized", False)
-        launchAtStartup = flag("launchAtStartup", False)
         notifyHotKeyListen = flag("notify.hotkey_listen", True)
         notifyHotKeyMute = flag("notify.hotkey_mute", True)
         notifyProfileApply = flag("notify.profile_apply", True)
