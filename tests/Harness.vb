@@ -1,10 +1,6 @@
 Imports Microsoft.Win32
 
 ''' <summary>
-''' Starts Form1 as the program does, over a fresh copy of the sample endpoints file, and drives
-''' its dialogs as a user would.
-''' </summary>
-''' <summary>
 ''' After each test its windows are closed as a user closes them, releasing their hotkeys and icons.
 ''' </summary>
 Public MustInherit Class WindowTest
@@ -21,6 +17,10 @@ Public MustInherit Class WindowTest
     End Sub
 End Class
 
+''' <summary>
+''' Starts Form1 as the program does, over a fresh copy of the sample endpoints file, and drives
+''' its dialogs as a user would.
+''' </summary>
 Friend Module Harness
     Friend Const Mic As String = "{0.0.1.00000000}.{8a3d0c52-1f6e-4b7a-9c11-2d5e6f708101}"
     Friend Const LineIn As String = "{0.0.1.00000000}.{8a3d0c52-1f6e-4b7a-9c11-2d5e6f708102}"
@@ -86,13 +86,13 @@ Friend Module Harness
         Return done IsNot Nothing AndAlso done()
     End Function
 
+    Friend ReadOnly pendingDialogs As New List(Of Timer)()
+    Friend ReadOnly startedForms As New List(Of Form1)()
+
     ''' <summary>
     ''' Acts on the next dialog of type T (or whose type is named typeName) once it shows; used
     ''' before the click that opens it, since the dialog runs a loop of its own.
     ''' </summary>
-    Friend ReadOnly pendingDialogs As New List(Of Timer)()
-    Friend ReadOnly startedForms As New List(Of Form1)()
-
     Friend Sub OnDialog(Of T As Form)(act As Action(Of T), Optional typeName As String = Nothing)
         Dim timer As New Timer With {.Interval = 50}
         pendingDialogs.Add(timer)
@@ -119,14 +119,16 @@ Friend Module Harness
 
     ''' <summary>
     ''' Clicks the menu item that opens a shortcut dialog, records keys (xdotool names) for the
-    ''' given rows and assigns each, then presses OK; returns the dialog's message after each.
+    ''' given rows (-1: a click beside them, clearing the selection) and assigns each, then presses
+    ''' OK; returns the dialog's message after each.
     ''' </summary>
     Friend Function AssignKeys(Of T As Form)(menu As ToolStripItem, ParamArray rowKeys As String()) As List(Of String)
         Dim messages As New List(Of String)()
         OnDialog(Of T)(Sub(d)
                            Dim list = Find(Of ListView)(d)
                            For i = 0 To rowKeys.Length - 1 Step 2
-                               list.Items(CInt(rowKeys(i))).Selected = True
+                               Dim row = CInt(rowKeys(i))
+                               If row < 0 Then list.SelectedItems.Clear() Else list.Items(row).Selected = True
                                list.Focus()
                                Find(Of TextBox)(d).Focus()
                                Xdotool("key " & rowKeys(i + 1))

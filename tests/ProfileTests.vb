@@ -55,17 +55,7 @@ Public Class ProfileTests
     Public Sub ClearingTheListSelectionKeepsTheProfileBeingEdited()
         Dim form = StartForm()
         SaveListeningProfile(form, "work")
-        OnDialog(Of ProfileShortcutForm)(Sub(d)
-                                             Dim list = Find(Of ListView)(d)
-                                             list.Items(0).Selected = False
-                                             list.Focus()
-                                             Find(Of TextBox)(d).Focus()
-                                             Xdotool("key ctrl+alt+1")
-                                             Pump(300)
-                                             Click(d, "割り当て")
-                                             Click(d, "OK")
-                                         End Sub)
-        form.mnuProfileShortcuts.PerformClick()
+        AssignKeys(Of ProfileShortcutForm)(form.mnuProfileShortcuts, "-1", "ctrl+alt+1")
         Assert.Contains("profile_hotkey.work.txt=3,49", SettingsText())
     End Sub
 
