@@ -416,15 +416,14 @@ Partial Public Class Form1
         End If
 
         Select Case id
-            ' These literal ids must stay equal to the HKID_ constants used in RegisterAllHotKeys.
             ' Any other id is treated as a profile id and looked up in profileHotKeyIds.
-            Case 101
+            Case HKID_LISTEN_THIS_DEVICE
                 ToggleListenByHotKey()
-            Case 102
+            Case HKID_MUTE_DEFAULT_RECORDING
                 ToggleMuteRecByHotKey()
-            Case 103
+            Case HKID_MUTE_DEFAULT_PLAYBACK
                 ToggleMutePlayByHotKey()
-            Case 104
+            Case HKID_SHOW_FORM
                 ShowFormByHotKey()
             Case Else
                 TryApplyProfileHotKey(id)
