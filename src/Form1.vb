@@ -616,7 +616,7 @@ Partial Public Class Form1
         Dim command = QuoteStartupPath(Application.ExecutablePath)
         ' Only "--minimized" is ever written. IsStartupCommandMinimized and
         ' HasStartMinimizedCommandLineOption also accept the other spellings.
-        If startMinimized Then command &= " --minimized"
+        If startMinimized Then command &= " " & StartMinimizedArgument
         Return command
     End Function
 
