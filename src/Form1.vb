@@ -68,8 +68,7 @@ Partial Public Class Form1
             miRecOpenPropertiesControlPanel.Enabled = True
             miRecMute.Enabled = True
             ' DeviceId に一致する Capture デバイスの Mute を取得してチェック状態を設定
-            Dim isMuted = GetEndpointMuteByIdSafe(item.Id)
-            miRecMute.Checked = isMuted
+            miRecMute.Checked = GetEndpointMuteByIdSafe(item.Id)
         End If
     End Sub
 
@@ -86,8 +85,7 @@ Partial Public Class Form1
             miPlayOpenPropertiesControlPanel.Enabled = True
             miPlayMute.Enabled = True
             ' DeviceId に一致する Render デバイスの Mute を取得してチェック状態を設定
-            Dim isMuted = GetEndpointMuteByIdSafe(item.Id)
-            miPlayMute.Checked = isMuted
+            miPlayMute.Checked = GetEndpointMuteByIdSafe(item.Id)
         End If
     End Sub
 
@@ -514,12 +512,12 @@ Partial Public Class Form1
             ' Only the current device has a resolved name; any other target is shown by its raw
             ' Id.
             Dim targetName = If(String.Equals(targetId, currentId, StringComparison.OrdinalIgnoreCase), CurrentDeviceName(), targetId)
-            Dim _changedMsg = String.Format(
+            ShowHotKeyNotice(String.Format(
                 T("status.changed_listen_fmt", "[{0}] {1}（出力先：{2}）"),
                 targetName,
                 If(newState, "ON", "OFF"),
-                If(String.IsNullOrEmpty(currentOutId), T("label.default", "既定"), T("label.individual", "個別")))
-            ShowHotKeyNotice(_changedMsg, HotKeyNoticeKind.Listen)
+                If(String.IsNullOrEmpty(currentOutId), T("label.default", "既定"), T("label.individual", "個別"))),
+                HotKeyNoticeKind.Listen)
             UpdateTrayText()
             UpdateToggleMenuText(chkListen.Checked)
         Catch ex As Exception
