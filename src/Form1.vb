@@ -1,9 +1,6 @@
-Imports System.Drawing.Text
 Imports System.Runtime.InteropServices
-Imports System.Runtime.Serialization.Formatters.Binary
 
 Imports NAudio.CoreAudioApi
-Imports NAudio.Wave
 
 Imports Microsoft.Win32
 
